@@ -189,7 +189,7 @@ Public Class CCalcThreadController
 
         Try
             CUtils.LogMessage("CCalcThreadController: CalcThread: Trying to pen workbook: Thread ID: " & Thread.CurrentThread.ManagedThreadId, MSG_LVL.DIAG)
-            objWorkbook = CWorkbook.GetWorkbook(WorkbookPath) ' Open our workbook here
+            objWorkbook = Factory.GetWorkbook(WorkbookPath) ' Open our workbook here
             ' Custom formulas must be registered on each thread's own workbook before any
             ' iteration runs.
             Call CReferences.AddedCustomFormula(objWorkbook)

@@ -13,4 +13,5 @@ Public Enum ExcelTokenType
     ettBracketOpen
     ettBracketClose
     ettComma
+    ettNull
 End Enum
