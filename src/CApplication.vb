@@ -269,6 +269,7 @@ Public NotInheritable Class CApplication
             For Each objSheet In objBook.Sheets.GetValues
                 For Each objC As CCell In objSheet.Cells.GetCells
                     If objC.HasFormula Then
+                        objC.NextCalcListCell = Nothing
                         If objLastCell Is Nothing Then
                             objLastCell = objC
                             objC.PrevCalcListCell = objBook.FirstCalcListCell
@@ -416,6 +417,7 @@ Public NotInheritable Class CApplication
             If objCell.IsDirty Then
                 objCalcResult = EvaluateExpression(objbook, objCell)
                 objCell.StoredValue.ValueObject = objCalcResult.Values.Item(0).ValueObject 'the first returned result is the computed value
+                objCell.IsDirty = False
             End If
 
             objCell = objCell.NextCalcListCell

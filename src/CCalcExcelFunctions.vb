@@ -62,6 +62,7 @@ Public NotInheritable Class CCalcExcelFunctions
             Case "INDEX" : Return AddressOf Excel_Index
             Case "RAND" : Return AddressOf Excel_Random
             Case "LOOKUP" : Return AddressOf Excel_Lookup
+            Case "VLOOKUP" : Return AddressOf Excel_VLookup
             ' Here "-" and "+" are the one-operand forms; the two-operand forms come from
             ' GetInfixFunctionDelegate.
             Case "-" : Return AddressOf Excel_Negation
@@ -301,6 +302,49 @@ Public NotInheritable Class CCalcExcelFunctions
     End Function
 
     ''' <summary>
+    ''' Takes a value, a table range, a 1-based column index and an optional range_lookup, and
+    ''' gives "#N/A" for any other param count or a column outside the table. The table's first
+    ''' column is searched: an exact string match wins at once. Otherwise, unless range_lookup is
+    ''' False, the row of the largest numeric entry strictly between 0 and the sought value is
+    ''' taken, as in LOOKUP. The table's values run row by row.
+    ''' </summary>
+    Public Function Excel_VLookup(ByVal objParams() As CCalcParam, ByVal objCell As CCell) As Object
+        Dim LookupValue As CCalcParam
+        Dim TableArray As CCalcParam
+        Dim intCol As Integer
+        Dim blnRangeLookup As Boolean = True
+        Dim intIndex As Integer
+        Dim objReturnValue As Object = "#N/A"
+        Dim dblNumericLookupValue As Double
+        Dim dblPreviousNumericLookup As Double = 0.0
+
+        If objParams.Length = 3 OrElse objParams.Length = 4 Then
+            LookupValue = objParams(0)
+            TableArray = objParams(1)
+            intCol = CUtils.ForceInt(objParams(2).Values(0).ValueDouble, 0)
+            If objParams.Length = 4 Then blnRangeLookup = ForceBool(objParams(3).Values(0).ValueObject, True)
+            If intCol < 1 OrElse intCol > TableArray.NumCols Then Return objReturnValue
+
+            For i As Integer = 0 To TableArray.NumRows - 1
+                intIndex = i * TableArray.NumCols
+                If CStr(TableArray.Values(intIndex).ValueObject) = CStr(LookupValue.Values(0).ValueObject) Then
+                    Return TableArray.Values(intIndex + intCol - 1).ValueObject
+                ElseIf blnRangeLookup AndAlso IsNumeric(TableArray.Values(intIndex).ValueObject) AndAlso _
+                       IsNumeric(LookupValue.Values(0).ValueObject) Then
+                    dblNumericLookupValue = TableArray.Values(intIndex).ValueDouble
+                    If dblNumericLookupValue > dblPreviousNumericLookup AndAlso _
+                       dblNumericLookupValue < LookupValue.Values(0).ValueDouble Then
+                        dblPreviousNumericLookup = dblNumericLookupValue
+                        objReturnValue = TableArray.Values(intIndex + intCol - 1).ValueObject
+                    End If
+                End If
+            Next
+        End If
+
+        Return objReturnValue
+    End Function
+
+    ''' <summary>
     ''' Adds every value of every param, so a range contributes all of its cells.
     ''' </summary>
     Public Function Excel_Sum(ByVal objParams() As CCalcParam, ByVal objCell As CCell) As Object
@@ -496,8 +540,8 @@ Public NotInheritable Class CCalcExcelFunctions
     End Function
 
     ''' <summary>
-    ''' The three-param form takes a 1-based row and column and uses NumRows as the stride, so row
-    ''' 2, column 3 with 4 rows gives index 6. The two-param form uses the number directly as a
+    ''' The three-param form takes a 1-based row and column; a range's values run row by row, so
+    ''' the stride is NumCols: row 2, column 3 with 3 columns gives index 5. The two-param form uses the number directly as a
     ''' 0-based index. An out-of-range index returns "".
     ''' </summary>
     Public Function Excel_Index(ByVal objParams() As CCalcParam, ByVal objCell As CCell) As Object
@@ -511,7 +555,7 @@ Public NotInheritable Class CCalcExcelFunctions
             objParamArray = objParams(0)
             intRow = CUtils.ForceInt(objParams(1).Values(0).ValueDouble, 0)
             intCol = CUtils.ForceInt(objParams(2).Values(0).ValueDouble, 0)
-            intIndex = (intRow - 1) * objParamArray.NumRows + (intCol - 1)
+            intIndex = (intRow - 1) * objParamArray.NumCols + (intCol - 1)
             If intIndex < 0 OrElse intIndex >= objParamArray.Values.Count Then
                 obj = ""
             Else

@@ -28,7 +28,7 @@ Imports System.Threading
         MyBase.BaseAdd(strKey, objCell)
     End Sub
 
-    Public Sub Add(ByRef objCell As CCell)
+    Public Sub Add(ByVal objCell As CCell)
         objCell.Worksheet = Worksheet
         BaseAdd(objCell.Name, objCell)
     End Sub
@@ -50,6 +50,12 @@ Imports System.Threading
         Get
             Return CType(BaseGet(strKey),  _
                       CCell)
+        End Get
+    End Property
+
+    Default Public ReadOnly Property Item(ByVal intIndex As Integer) As CCell
+        Get
+            Return CType(BaseGet(intIndex), CCell)
         End Get
     End Property
 
@@ -509,6 +515,7 @@ End Class
                                         ByVal blnInitPreceds As Boolean) As CWorkbook
         Dim stkThreads As New Stack(Of Thread)
         Dim lstShs As List(Of CSheet) = Nothing
+        If objBook.FirstCalcListCell Is Nothing Then objBook.FirstCalcListCell = CCell.CreateNew(True)
         For Each objSheet As CSheet In objBook.Sheets.GetValues()
             If lstShs Is Nothing Then
                 lstShs = New List(Of CSheet)
@@ -618,7 +625,8 @@ End Class
                 End If
             Next
             'need to write out the calc chain
-            'just record the cell name in a calc chain
+            'just record the cell name in a calc chain, which holds every formula once it is built
+            CApplication.InitCalculationList(objBook, False)
             objSW.Write(intNumFormulas)
             Dim objCurCell As CCell = objBook.FirstCalcListCell.NextCalcListCell
             While objCurCell IsNot Nothing

@@ -150,6 +150,7 @@ Public NotInheritable Class CCell
               End If
               .ExcelTokens = CType(Me.ExcelTokens.Clone, CExcelTokens)
               .IsDirty = Me.IsDirty
+              .IsVolatile = Me.IsVolatile
               .m_objValue = CType(Me.m_objValue.Clone, CValue)
               .Name = Me.Name
               .Row = Me.Row
