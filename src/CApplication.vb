@@ -110,6 +110,8 @@ Public NotInheritable Class CApplication
             CUtils.LogMessage("CApplication: OpenWorkbook: Error: " & ex.Message, 2)
             Throw ex
         End Try
+        ' The pool registers a path it does not know yet and hands out nothing for it this time.
+        If objBook Is Nothing Then Return Nothing
 
         'Test if we can run all functions in workbook
         For Each strFunction As String In objBook.FunctionsUsed

@@ -68,8 +68,8 @@ Public Class CWorkbookPoolManager
         ' gives "3/5".
         For Each objW As CWorkbook In m_objPrimary
 
-            Dim intNumberInUse As Integer
-            Dim intNumberAvailable As Integer
+            Dim intNumberInUse As Integer = 0
+            Dim intNumberAvailable As Integer = 0
 
 
             If m_objSharedUsed.Contains(objW.Name) Then
@@ -142,6 +142,7 @@ Public Class CWorkbookPoolManager
                             ' The handler is attached per checkout and removed on return, so each
                             ' checkout puts the book back at most once.
                             AddHandler objBookI.Closing, AddressOf HandleWorkbookClosing
+                            CountUsed(strPath, 1)
 
                             CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Book opened id=" & CStr(objBookI.ID) & " count= " & CStr(objPrimaryCol.Count) & " wait iteration: " & CStr(intWaitSharedAvailable), 1)
                             Exit Do
@@ -213,6 +214,18 @@ Public Class CWorkbookPoolManager
         Return NumBooksCreated
     End Function
 
+    ''' <summary>
+    ''' Adds intDelta to the number of books of strPath that are out of the pool. Called under the
+    ''' lock of m_objSharedAvailable.
+    ''' </summary>
+    Private Shared Sub CountUsed(ByVal strPath As String, ByVal intDelta As Integer)
+        If m_objSharedUsed.Contains(strPath) Then
+            intDelta += m_objSharedUsed.Item(strPath)
+            m_objSharedUsed.Remove(strPath)
+        End If
+        m_objSharedUsed.Add(intDelta, strPath)
+    End Sub
+
     Private Shared Sub HandleWorkbookClosing(ByVal objBook As CWorkbook)
         Try
             SyncLock m_objSharedAvailable
@@ -231,6 +244,7 @@ Public Class CWorkbookPoolManager
                 ' The key check stops a book from being added twice. ID 0 books are dropped here.
                 If m_objCol.Contains("B" & objBook.ID) = False And objBook.ID > 0 Then
                     m_objCol.Add(objBook, "B" & objBook.ID)
+                    CountUsed(objBook.Name, -1)
                     CUtils.LogMessage("CWorkbookPoolManager: HandleWorkbookClosing: Book added back id=" & CStr(objBook.ID) & " count= " & CStr(m_objCol.Count), 1)
                 End If
             End SyncLock
