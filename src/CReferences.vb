@@ -149,6 +149,13 @@ Public Class CReferences
         info.AddValue("versionNumber", Me.versionNumber)
         MyBase.GetObjectData(info, context)
     End Sub
+    ''' <summary>
+    ''' The parameterless constructor that XmlSerializer needs.
+    ''' </summary>
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
     Public Sub New(Optional ByVal strWorkbookPath As String = "")
         MyBase.New()
         WorkbookPath = strWorkbookPath
@@ -255,6 +262,15 @@ Public Class CReferences
         End Set
     End Property
 
+    ''' <summary>
+    ''' The reference at intIndex; XmlSerializer needs a default accessor by index.
+    ''' </summary>
+    Default Public ReadOnly Property Value(ByVal intIndex As Integer) As CReference
+        Get
+            Return Item(intIndex)
+        End Get
+    End Property
+
     Public Overloads Sub Add(ByVal strKey As String, ByVal objCell As CReference)
         If BaseGet(strKey) Is Nothing Then
             BaseAdd(strKey, objCell)
@@ -282,6 +298,10 @@ Public Class CReferences
 
         If Not BaseGet(strKey) Is Nothing Then
             objReference = CType(BaseGet(strKey), CReference)
+        Else
+            objReference.Name = strKey
+            objReference.Section = strSection
+            BaseAdd(strKey, objReference)
         End If
 
         For intRow = intRowStart To intRowEnd

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports NPOI.XSSF.UserModel
 Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -68,6 +69,28 @@ Friend Module TestModel
         CApplication.AdjustCalculateListFull(objBook, Nothing)
         CApplication.Calcualte(objBook, True)
         Return objBook
+    End Function
+
+    ''' <summary>
+    ''' Writes a new .xlsx, Sheet1: A1=2, A2=0.1, A3=mydiscount(A1,A2), A4=A1*10 and
+    ''' A5=mydiscount(A1), with the values a spreadsheet program would have saved, and returns its
+    ''' path.
+    ''' </summary>
+    Function WriteSpreadsheet() As String
+        Dim objBook As New XSSFWorkbook
+        Dim objSheet As NPOI.SS.UserModel.ISheet = objBook.CreateSheet("Sheet1")
+        Dim strFormulas() As String = {Nothing, Nothing, "mydiscount(A1,A2)", "A1*10", "mydiscount(A1)"}
+        Dim dblValues() As Double = {2, 0.1, 1 / 1.21, 20, 0}
+        For intRow As Integer = 0 To 4
+            Dim objCell As NPOI.SS.UserModel.ICell = objSheet.CreateRow(intRow).CreateCell(0)
+            If strFormulas(intRow) IsNot Nothing Then objCell.SetCellFormula(strFormulas(intRow))
+            objCell.SetCellValue(dblValues(intRow))
+        Next
+        Dim strPath As String = Path.GetTempFileName & ".xlsx"
+        Using objStream As New FileStream(strPath, FileMode.Create)
+            objBook.Write(objStream)
+        End Using
+        Return strPath
     End Function
 
     Function Cell(ByVal objBook As CWorkbook, ByVal strName As String) As CCell

@@ -86,9 +86,6 @@ Namespace SpreadsheetGear
             Book.Close()
         End Sub
 
-        ''' <summary>
-        ''' While Automatic, every value written recalculates the workbook.
-        ''' </summary>
         Public Property Calculation As Calculation Implements IWorkbookSet.Calculation
             Get
                 Return m_intCalculation
@@ -108,7 +105,7 @@ Namespace SpreadsheetGear
 
         Public ReadOnly Property Item(ByVal strName As String) As IWorksheet Implements IWorksheets.Item
             Get
-                Return New Worksheet(Me, Book.GetSheet(strName))
+                Return New Worksheet(Book.GetSheet(strName))
             End Get
         End Property
     End Class
@@ -116,17 +113,15 @@ Namespace SpreadsheetGear
     Friend Class Worksheet
         Implements IWorksheet
 
-        Private m_objBook As Workbook
         Private m_objSheet As ISheet
 
-        Public Sub New(ByVal objBook As Workbook, ByVal objSheet As ISheet)
-            m_objBook = objBook
+        Public Sub New(ByVal objSheet As ISheet)
             m_objSheet = objSheet
         End Sub
 
         Public ReadOnly Property Cells(ByVal intRow As Integer, ByVal intCol As Integer) As IRange Implements IWorksheet.Cells
             Get
-                Return New Range(m_objBook, m_objSheet, intRow, intCol)
+                Return New Range(m_objSheet, intRow, intCol)
             End Get
         End Property
     End Class
@@ -138,13 +133,11 @@ Namespace SpreadsheetGear
     Friend Class Range
         Implements IRange
 
-        Private m_objBook As Workbook
         Private m_objSheet As ISheet
         Private m_intRow As Integer
         Private m_intCol As Integer
 
-        Public Sub New(ByVal objBook As Workbook, ByVal objSheet As ISheet, ByVal intRow As Integer, ByVal intCol As Integer)
-            m_objBook = objBook
+        Public Sub New(ByVal objSheet As ISheet, ByVal intRow As Integer, ByVal intCol As Integer)
             m_objSheet = objSheet
             m_intRow = intRow
             m_intCol = intCol
@@ -177,7 +170,6 @@ Namespace SpreadsheetGear
                 Else
                     objCell.SetCellValue(CDbl(value))
                 End If
-                If m_objBook.Calculation = Calculation.Automatic Then m_objBook.Calculate()
             End Set
         End Property
     End Class
@@ -220,7 +212,7 @@ Namespace SpreadsheetGear.CustomFunctions
 
     ''' <summary>
     ''' Calls a Function from NPOI's evaluator: its arguments are read as numbers at the calling
-    ''' cell, and an Error set on the result becomes the matching spreadsheet error.
+    ''' cell, and an Error set on the result becomes the spreadsheet's #REF! error.
     ''' </summary>
     Friend Class FunctionAdapter
         Implements FreeRefFunction, IArguments, IValue
@@ -238,7 +230,12 @@ Namespace SpreadsheetGear.CustomFunctions
             m_objArgs = args
             m_objContext = ec
             m_objResult = BlankEval.instance
-            m_objFunction.Evaluate(Me, Me)
+            Try
+                m_objFunction.Evaluate(Me, Me)
+            Catch ex As EvaluationException
+                ' An argument that is no number gives its spreadsheet error, such as #VALUE!.
+                Return ex.GetErrorEval
+            End Try
             Return m_objResult
         End Function
 
