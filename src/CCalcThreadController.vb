@@ -115,13 +115,14 @@ Public Class CCalcThreadController
                     m_objThreads.Push(objNewThread)
                 Next
 
+                ' The maintainer starts first, since the cleaner ends it once the workers are done.
+                m_objMaintainerThread = New Thread(AddressOf ThreadMaintainer)
+                m_objMaintainerThread.Start()
+
                 ' Without the cleaner, m_blnRunning would stay True and later EnQueue calls would
                 ' never launch threads.
                 m_objCleanerThread = New Thread(AddressOf ThreadCleaner)
                 m_objCleanerThread.Start()
-
-                m_objMaintainerThread = New Thread(AddressOf ThreadMaintainer)
-                m_objMaintainerThread.Start()
             End If
         Catch ex As Exception
             CUtils.LogMessage("CCalcThreadController: Start: Error: " & ex.Message & vbCrLf & vbCrLf & ex.ToString, MSG_LVL.ERR)
