@@ -199,8 +199,13 @@ Public Class CCalcThreadController
             CApplication.DisableCalculation = True
 
             For Each objItem As CCalcThreadControllerItem In m_objThreadQ
-                Do While objItem.ParamQueue.Count > 0
-                    Dim objChildParam As CCalcThreadChildParam = objItem.ParamQueue.Dequeue
+                Do
+                    Dim objChildParam As CCalcThreadChildParam
+                    ' Every worker drains the same queue, so a clone is taken under its lock.
+                    SyncLock objItem.ParamQueue
+                        If objItem.ParamQueue.Count = 0 Then Exit Do
+                        objChildParam = objItem.ParamQueue.Dequeue
+                    End SyncLock
                     ' The workbook is attached only while this thread holds the clone. It is
                     ' detached before the final store.
                     objChildParam.Workbook = objWorkbook
@@ -231,7 +236,9 @@ Public Class CCalcThreadController
                     If Not objItem.CalcThreadChild.IsDone(objItem.Params) Then
                         ' Requeued clones keep the inner loop going until the job is done or the
                         ' queue is empty.
-                        objItem.ParamQueue.Enqueue(objChildParam)
+                        SyncLock objItem.ParamQueue
+                            objItem.ParamQueue.Enqueue(objChildParam)
+                        End SyncLock
                     End If
                 Loop
             Next
