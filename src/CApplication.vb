@@ -62,6 +62,10 @@ Public NotInheritable Class CApplication
     'ExcelFunctions available in Excel
     Private Shared m_objExcelFunctions As New CCalcExcelFunctions
     ''' <summary>
+    ''' Times OpenWorkbook, Calcualte and CellChanged.
+    ''' </summary>
+    Private Shared m_objTimer As New cCodeTimer
+    ''' <summary>
     ''' One registry shared by every workbook; OpenWorkbook checks each book's functions against it.
     ''' </summary>
     Public Shared ReadOnly Property ExcelFunctions() As CCalcExcelFunctions
@@ -75,6 +79,7 @@ Public NotInheritable Class CApplication
     ''' </summary>
     ''' <remarks></remarks>
     Public Shared Sub ResetTimers()
+        m_objTimer.Reset()
     End Sub
 
     ''' <summary>
@@ -83,7 +88,7 @@ Public NotInheritable Class CApplication
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function TimerString() As String
-        Return ""
+        Return m_objTimer.ToString
     End Function
 
     Public Workbook As CWorkbook
@@ -98,6 +103,7 @@ Public NotInheritable Class CApplication
         Dim objBook As CWorkbook
         Dim strFunctions As String = ""
 
+        m_objTimer.StartTimer("OpenWorkbook")
         Try
             If EnablePooling Then
                 objBook = CWorkbookPoolManager.OpenWorkbookPooled(strPath, intFormat)
@@ -110,6 +116,7 @@ Public NotInheritable Class CApplication
             CUtils.LogMessage("CApplication: OpenWorkbook: Error: " & ex.Message, 2)
             Throw ex
         End Try
+        m_objTimer.EndTimer("OpenWorkbook")
         ' The pool registers a path it does not know yet and hands out nothing for it this time.
         If objBook Is Nothing Then Return Nothing
 
@@ -565,6 +572,7 @@ Public NotInheritable Class CApplication
 
         Dim blnDisabled As Boolean = DisableCalculation
         Dim blnChangeDis As Boolean = DisableCellChangeEvents
+        m_objTimer.StartTimer("Calcualte")
 
         If blnForce Then MarkCellsForRecalculation(objBook)
 
@@ -576,6 +584,7 @@ Public NotInheritable Class CApplication
         DisableCellChangeEvents = False
         DisableCalculation = blnDisabled
         DisableCellChangeEvents = blnChangeDis
+        m_objTimer.EndTimer("Calcualte")
     End Sub
 
     ''' <summary>
@@ -585,6 +594,7 @@ Public NotInheritable Class CApplication
     Public Shared Sub CellChanged(ByVal objBook As CWorkbook, ByVal objCell As CCell)
         'This is what host application should call
         'This code is called when value of a single input cell has changed
+        m_objTimer.StartTimer("CellChanged")
         If Not DisableCellChangeEvents Then
 
             DisableCellChangeEvents = True 'this method is not reentrant
@@ -597,6 +607,7 @@ Public NotInheritable Class CApplication
 
             DisableCellChangeEvents = False
         End If
+        m_objTimer.EndTimer("CellChanged")
     End Sub
 
 End Class

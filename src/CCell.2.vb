@@ -416,12 +416,29 @@ End Class
     <NonSerialized(), Xml.Serialization.XmlIgnore()>
     Public FirstCalcListCell As CCell = Nothing
 
+    ''' <summary>
+    ''' Times FromStream and ToStream; the pool's background thread reaches it too, so it is used
+    ''' under its own lock.
+    ''' </summary>
+    Private Shared ReadOnly m_objTimer As New cCodeTimer
+
     Public Shared Sub ResetTimer()
+        SyncLock m_objTimer
+            m_objTimer.Reset()
+        End SyncLock
     End Sub
 
     Public Shared Function GetStats() As String
-        Return ""
+        SyncLock m_objTimer
+            Return m_objTimer.ToString
+        End SyncLock
     End Function
+
+    Private Shared Sub Time(ByVal strID As String, ByVal blnStart As Boolean)
+        SyncLock m_objTimer
+            If blnStart Then m_objTimer.StartTimer(strID) Else m_objTimer.EndTimer(strID)
+        End SyncLock
+    End Sub
     Shared Sub New()
         ResetTimer()
     End Sub
@@ -542,6 +559,7 @@ End Class
 
     Public Shared Function ToStream(ByVal objBook As CWorkbook, ByVal objStream As Stream, ByVal intFileFormat As enVBWorkbookFileFormat) As Int16
 #Region "  to stream"
+        Time("ToStream", True)
         Dim objS As Stream
         If intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatBinaryZipped _
         Or intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatXMLZipped _
@@ -643,11 +661,13 @@ End Class
         If objS IsNot objStream Then
             objS.Dispose()
         End If
+        Time("ToStream", False)
         Return 1
 #End Region
     End Function
 
     Public Shared Function FromStream(objStream As Stream, intFileFormat As enVBWorkbookFileFormat) As CWorkbook
+        Time("FromStream", True)
         Dim objS As Stream
         If intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatBinaryZipped _
         Or intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatXMLZipped _
@@ -748,6 +768,7 @@ End Class
             objWB.Sheets = CType(objDS.Deserialize(objRd), CSheets)
         End If
         objWB = CType(InitWorkbook(objWB, True, False, False), CWorkbook)
+        Time("FromStream", False)
         Return objWB
     End Function
 

@@ -168,7 +168,7 @@ Public Class CUtils
 
         ' Uses the first matching element only; no match returns "".
         If objProps.Count > 0 Then
-            Return objProps.Item(0).Value
+            Return objProps.Item(0).InnerText
         Else
             Return ""
         End If
