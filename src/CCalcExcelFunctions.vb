@@ -541,8 +541,8 @@ Public NotInheritable Class CCalcExcelFunctions
 
     ''' <summary>
     ''' The three-param form takes a 1-based row and column; a range's values run row by row, so
-    ''' the stride is NumCols: row 2, column 3 with 3 columns gives index 5. The two-param form uses the number directly as a
-    ''' 0-based index. An out-of-range index returns "".
+    ''' the stride is NumCols: row 2, column 3 with 3 columns gives index 5. The two-param form
+    ''' uses the number directly as a 0-based index. An out-of-range index returns "".
     ''' </summary>
     Public Function Excel_Index(ByVal objParams() As CCalcParam, ByVal objCell As CCell) As Object
         Dim objParamArray As CCalcParam

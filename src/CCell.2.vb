@@ -434,11 +434,15 @@ End Class
         End SyncLock
     End Function
 
+    ''' <summary>
+    ''' Starts or ends the timed section strID.
+    ''' </summary>
     Private Shared Sub Time(ByVal strID As String, ByVal blnStart As Boolean)
         SyncLock m_objTimer
             If blnStart Then m_objTimer.StartTimer(strID) Else m_objTimer.EndTimer(strID)
         End SyncLock
     End Sub
+
     Shared Sub New()
         ResetTimer()
     End Sub

@@ -63,11 +63,11 @@ Namespace SpreadsheetGear
     Friend Class Workbook
         Implements IWorkbook, IWorkbookSet, IWorksheets
 
-        Friend Book As NPOI.SS.UserModel.IWorkbook
+        Private m_objBook As NPOI.SS.UserModel.IWorkbook
         Private m_intCalculation As Calculation = Calculation.Automatic
 
         Public Sub New(ByVal objBook As NPOI.SS.UserModel.IWorkbook)
-            Book = objBook
+            m_objBook = objBook
         End Sub
 
         Public ReadOnly Property WorkbookSet As IWorkbookSet Implements IWorkbook.WorkbookSet
@@ -83,7 +83,7 @@ Namespace SpreadsheetGear
         End Property
 
         Public Sub Close() Implements IWorkbook.Close
-            Book.Close()
+            m_objBook.Close()
         End Sub
 
         Public Property Calculation As Calculation Implements IWorkbookSet.Calculation
@@ -96,16 +96,16 @@ Namespace SpreadsheetGear
         End Property
 
         Public Sub Calculate() Implements IWorkbookSet.Calculate
-            Book.GetCreationHelper().CreateFormulaEvaluator().EvaluateAll()
+            m_objBook.GetCreationHelper().CreateFormulaEvaluator().EvaluateAll()
         End Sub
 
         Public Sub Add(ByVal objFunction As CustomFunctions.Function) Implements IWorkbookSet.Add
-            Book.AddToolPack(New DefaultUDFFinder(New String() {objFunction.Name}, New FreeRefFunction() {New CustomFunctions.FunctionAdapter(objFunction)}))
+            m_objBook.AddToolPack(New DefaultUDFFinder(New String() {objFunction.Name}, New FreeRefFunction() {New CustomFunctions.FunctionAdapter(objFunction)}))
         End Sub
 
         Public ReadOnly Property Item(ByVal strName As String) As IWorksheet Implements IWorksheets.Item
             Get
-                Return New Worksheet(Book.GetSheet(strName))
+                Return New Worksheet(m_objBook.GetSheet(strName))
             End Get
         End Property
     End Class
