@@ -256,7 +256,7 @@ Public NotInheritable Class CCalcExcelFunctions
             ReturnArray = objParams(2)
 
             'determine end index, direction based on lookup array dimensions
-            If LookupArray.NumRows > 0 Then
+            If LookupArray.NumRows > 1 Then
                 intEndIndex = LookupArray.NumRows
                 blnIsLookupRows = True
             Else

@@ -75,7 +75,7 @@ Public Class FunctionTests
     End Function
 
     <Fact>
-    Public Sub IndexAndVLookupReadATableThatIsNotSquare()
+    Public Sub IndexAndLookupsReadATableThatIsNotSquare()
         Dim objTable As CExcelToken = RangeToken(1, 1, 2, 3)
         Assert.Equal(23.0, OverTable("INDEX", objTable, Token(ExcelTokenType.ettValue, "2"), Token(ExcelTokenType.ettValue, "3")))
         Assert.Equal(13.0, OverTable("INDEX", objTable, Token(ExcelTokenType.ettValue, "1"), Token(ExcelTokenType.ettValue, "3")))
@@ -85,6 +85,9 @@ Public Class FunctionTests
         Assert.Equal("#N/A", OverTable("VLOOKUP", Token(ExcelTokenType.ettValue, "25"), objTable, Token(ExcelTokenType.ettValue, "2"), Token(ExcelTokenType.ettValue, "FALSE")))
         Assert.Equal("#N/A", OverTable("VLOOKUP", Token(ExcelTokenType.ettValue, "5"), objTable, Token(ExcelTokenType.ettValue, "2")))
         Assert.Equal("#N/A", OverTable("VLOOKUP", Token(ExcelTokenType.ettValue, "21"), objTable, Token(ExcelTokenType.ettValue, "4")))
+
+        ' LOOKUP over a one-row range walks across its columns.
+        Assert.Equal(22.0, OverTable("LOOKUP", Token(ExcelTokenType.ettValue, "12"), RangeToken(1, 1, 1, 3), RangeToken(2, 1, 2, 3)))
     End Sub
 
 End Class
