@@ -212,10 +212,12 @@ Public NotInheritable Class CApplication
 
                     ' A function may return a cell instead of a value. The chain is followed,
                     ' calculating each cell if dirty or volatile, until a non-cell value remains.
+                    ' The value is copied, so the cached path later overwrites the copy and not the
+                    ' cell.
                     If TypeOf (objResult.ValueObject) Is CCell Then
                         While TypeOf (objResult.ValueObject) Is CCell
                             CalculateCell(objBook, CType(objResult.ValueObject, CCell), False)
-                            objResult = (CType(objResult.ValueObject, CCell)).StoredValue
+                            objResult = New CValue((CType(objResult.ValueObject, CCell)).StoredValue.ValueObject)
                         End While
                     End If
 
@@ -300,7 +302,8 @@ Public NotInheritable Class CApplication
     ''' <summary>
     ''' Reorders the list so each formula cell comes after every formula cell it references. Each
     ''' reference found out of place is moved directly before the referencing cell. Full passes
-    ''' repeat until one pass moves nothing.
+    ''' repeat until one pass moves nothing. A formula that reaches itself through its references
+    ''' has no such order, and throws.
     ''' </summary>
     Public Shared Sub AdjustCalculateListFull(ByVal objbook As CWorkbook, ByVal objProg As CalcListBuildProgress)
         Dim objCell As CCell = Nothing
@@ -313,6 +316,9 @@ Public NotInheritable Class CApplication
         Dim lngNumCells As Long = 0
         Dim lngNumInputs As Long = 0
         Dim lngNumCalcList As Long = 0
+        ' Cells that have moved a reference ahead and wait to be placed; only their own references
+        ' are scanned until they are, so meeting one of them again means a circular reference.
+        Dim objWaiting As New System.Collections.Generic.HashSet(Of CCell)
 
         'Move all input cells to beginning of the list, so they are evaluated first
         'minimize formula tests
@@ -351,6 +357,7 @@ Public NotInheritable Class CApplication
 
                 If objCell.CalcListInit = False Then
                     blnInit = True
+                    objWaiting.Add(objCell)
 
                     For Each objToken In objCell.ExcelTokens
                         If objToken.Type = ExcelTokenType.ettRange Then
@@ -359,6 +366,7 @@ Public NotInheritable Class CApplication
                                 ' A referenced formula cell is moved only while it is unplaced in
                                 ' this pass. Cells already placed keep their position.
                                 If Not objCellRef.CalcListInit And objCellRef.HasFormula Then
+                                    If objWaiting.Contains(objCellRef) Then Throw New Exception("Circular reference in " & objCellRef.Worksheet.Name & "!" & objCellRef.Name)
                                     'Reorder
                                     Dim objCellPrev As CCell
                                     Dim objCellNext As CCell
@@ -393,6 +401,7 @@ Public NotInheritable Class CApplication
 
                 If blnInit Then
                     objCell.CalcListInit = True
+                    objWaiting.Remove(objCell)
 
                     If Not objProg Is Nothing Then
                         If objCell.HasFormula Then
@@ -579,11 +588,13 @@ Public NotInheritable Class CApplication
         DisableCalculation = False
         DisableCellChangeEvents = True
 
-        If Not DisableCalculation Then CalculateList(objBook)
-
-        DisableCellChangeEvents = False
-        DisableCalculation = blnDisabled
-        DisableCellChangeEvents = blnChangeDis
+        Try
+            If Not DisableCalculation Then CalculateList(objBook)
+        Finally
+            DisableCellChangeEvents = False
+            DisableCalculation = blnDisabled
+            DisableCellChangeEvents = blnChangeDis
+        End Try
         m_objTimer.EndTimer("Calcualte")
     End Sub
 
@@ -599,13 +610,15 @@ Public NotInheritable Class CApplication
 
             DisableCellChangeEvents = True 'this method is not reentrant
 
-            'Mark cell and dependents as dirty
-            MarkCellAndDepsAsDirty(objBook, objCell)
+            Try
+                'Mark cell and dependents as dirty
+                MarkCellAndDepsAsDirty(objBook, objCell)
 
-            'Calculate input changes
-            If Not DisableCalculation Then CalculateList(objBook)
-
-            DisableCellChangeEvents = False
+                'Calculate input changes
+                If Not DisableCalculation Then CalculateList(objBook)
+            Finally
+                DisableCellChangeEvents = False
+            End Try
         End If
         m_objTimer.EndTimer("CellChanged")
     End Sub

@@ -254,7 +254,9 @@ End Class
 
     Public Function Clone() As Object Implements System.ICloneable.Clone
         Dim objS As New CSheet With {.Name = Name,
+                                     .OriginalName = OriginalName,
                                      .Cells = CType(Cells.Clone, CCells)}
+        objS.Cells.Worksheet = objS
         Return objS
     End Function
 
@@ -290,6 +292,7 @@ End Class
                 End If
                 Return oshtT
             Catch ex As Exception
+                If Not blnAddIfNotThere Then Return Nothing
                 Dim oshtNew As New CSheet() With {.Name = strKey}
                 MyBase.BaseAdd(strKey, oshtNew)
                 Return oshtNew
@@ -686,7 +689,7 @@ End Class
         Dim objWB As CWorkbook
         If intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatBinary Or intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatBinaryZipped Then
             'use serializable
-            Dim objBinSer As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+            Dim objBinSer As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter With {.Binder = New CWorkbookBinder}
             objWB = CType(objBinSer.Deserialize(objS), CWorkbook)
         ElseIf intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatASBinary Or intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatASBinaryZipped Then
             Dim objFS As New AltSerialize.AltSerializer With {.Stream = objS}
@@ -779,7 +782,7 @@ End Class
     Private Shared Sub LoadProcessCellsThread(obj As Object)
         Dim qParams As Queue = CType(obj, Queue)
         Dim objSheet As CSheet = CType(qParams.Dequeue, CSheet)
-        Dim objBinSer As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+        Dim objBinSer As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter With {.Binder = New CWorkbookBinder}
         Do While qParams.Count > 0
             Dim objData() As Byte = CType(qParams.Dequeue, Byte())
             Dim ms As New MemoryStream
@@ -801,4 +804,22 @@ End Class
             Return Name
         End Get
     End Property
+End Class
+
+''' <summary>
+''' Lets BinaryFormatter build only the types a saved workbook holds: the engine's own, and the
+''' framework's collections and comparers behind its keyed collections. A file that names any
+''' other type is refused.
+''' </summary>
+Friend NotInheritable Class CWorkbookBinder
+    Inherits System.Runtime.Serialization.SerializationBinder
+
+    Private Shared ReadOnly m_strFrameworkTypes As String() = {"System.Collections.ArrayList", "System.Collections.CaseInsensitiveComparer",
+        "System.Collections.CaseInsensitiveHashCodeProvider", "System.Globalization.CompareInfo", "System.Globalization.TextInfo"}
+
+    Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+        Dim objType As Type = Type.GetType(typeName & ", " & assemblyName)
+        If objType IsNot Nothing AndAlso (objType.Assembly Is GetType(CWorkbook).Assembly OrElse Array.IndexOf(m_strFrameworkTypes, objType.FullName) >= 0) Then Return objType
+        Throw New System.Runtime.Serialization.SerializationException("A workbook file may not hold the type " & typeName & ".")
+    End Function
 End Class

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Threading.Tasks
 Imports Xunit
 
 Public Class WorkbookTests
@@ -27,11 +28,17 @@ Public Class WorkbookTests
     End Sub
 
     <Fact>
-    Public Sub RefusesABookWithUnknownFunctions()
+    Public Sub RefusesABookWithUnknownFunctionsOrTypes()
         Dim objBook As CWorkbook = Build()
         objBook.FunctionsUsed.AddRange({"NOSUCH", "SUM", "OTHER"})
         Dim objEx As Exception = Assert.ThrowsAny(Of Exception)(Sub() CApplication.OpenWorkbook(Save(objBook, enVBWorkbookFileFormat.enVBWBFileFormatCustom), enVBWorkbookFileFormat.enVBWBFileFormatCustom))
         Assert.EndsWith("NOSUCH, OTHER", objEx.Message)
+
+        objBook = Build()
+        Cell(objBook, "R1C1").StoredValue.ValueObject = New Version(1, 0)
+        For Each intFormat As enVBWorkbookFileFormat In {enVBWorkbookFileFormat.enVBWBFileFormatBinary, enVBWorkbookFileFormat.enVBWBFileFormatASBinary, enVBWorkbookFileFormat.enVBWBFileFormatFSBinary}
+            Assert.Throws(Of Runtime.Serialization.SerializationException)(Sub() CApplication.OpenWorkbook(Save(objBook, intFormat), intFormat))
+        Next
     End Sub
 
     Private Const ChainOrder As String = "R2C10,R2C9,R2C8,R2C7,R2C6,R2C5,R2C4,R2C3,R2C2,R2C1"
@@ -72,6 +79,14 @@ Public Class WorkbookTests
         Assert.Equal(ChainOrder, ListNames(objBook))
         Assert.Equal("11/10/10", lstProgress(0))
         Assert.Equal(11.0, Cell(objBook, "R2C1").Value)
+
+        ' R2C11 = R2C1 closes a circle, which has no order.
+        objBook = BuildChain()
+        Cell(objBook, "R2C11").Type = enExcelTypes.xlTypeCalculated
+        Cell(objBook, "R2C11").ExcelTokens.Add(RangeToken(2, 1, 2, 1))
+        CApplication.InitCalculationList(objBook, True)
+        Dim objRun As Task = Task.Run(Sub() CApplication.AdjustCalculateListFull(objBook, Nothing))
+        Assert.Throws(Of AggregateException)(Function() objRun.Wait(10000))
     End Sub
 
     <Fact>
@@ -94,6 +109,14 @@ Public Class WorkbookTests
         Assert.Equal(10.0, Cell(objBook, "R1C4").StoredValue.ValueObject)
         CApplication.Calcualte(objBook, True)
         Assert.Equal(14.0, Cell(objBook, "R1C4").StoredValue.ValueObject)
+
+        ' A function may hand back a cell: its value is taken, and the cell is left as it was.
+        objBook = Build()
+        Dim objSum As CExcelToken = Cell(objBook, "R1C3").ExcelTokens(1)
+        objSum.FunctionDelegate = Function(objP, objC) Cell(objBook, If(objSum.CalcTreeCacheResult Is Nothing, "R1C1", "R1C2"))
+        Assert.Equal(2.0, CApplication.EvaluateExpression(objBook, Cell(objBook, "R1C3")).Values(0).ValueObject)
+        Assert.Equal(3.0, CApplication.EvaluateExpression(objBook, Cell(objBook, "R1C3")).Values(0).ValueObject)
+        Assert.Equal(2.0, Cell(objBook, "R1C1").StoredValue.ValueObject)
     End Sub
 
     <Fact>
@@ -112,6 +135,18 @@ Public Class WorkbookTests
             Assert.Equal(26.0, Cell(objBook, "R1C4").StoredValue.ValueObject)
             CApplication.Calcualte(objBook)
             Assert.Equal(46.0, Cell(objBook, "R1C4").StoredValue.ValueObject)
+
+            ' A formula that throws leaves both flags as they were.
+            Dim objSum As CExcelToken = Cell(objBook, "R1C3").ExcelTokens(1)
+            Dim objSumFunction As CApplication.FunctionDelegate = objSum.FunctionDelegate
+            objSum.FunctionDelegate = Function(objP, objC) CDbl("x")
+            Assert.ThrowsAny(Of Exception)(Sub() CApplication.Calcualte(objBook, True))
+            Assert.True(CApplication.DisableCalculation)
+            CApplication.DisableCalculation = False
+            Assert.ThrowsAny(Of Exception)(Sub() Cell(objBook, "R1C1").Value = 30.0)
+            objSum.FunctionDelegate = objSumFunction
+            Cell(objBook, "R1C1").Value = 40.0
+            Assert.Equal(86.0, Cell(objBook, "R1C4").StoredValue.ValueObject)
         Finally
             CApplication.DisableCalculation = False
         End Try

@@ -1,7 +1,11 @@
 ' Stand-in for the AltSerialize library, which no package registry here serves. It holds only the
 ' members that CWorkbook.ToStream and FromStream call: object graphs are handed on to the
-' framework's BinaryFormatter, primitives to BinaryWriter and BinaryReader.
+' framework's BinaryFormatter, which builds only the caller's own types, primitives to BinaryWriter
+' and BinaryReader.
 Imports System.IO
+Imports System.Reflection
+Imports System.Runtime.CompilerServices
+Imports System.Runtime.Serialization
 Imports System.Runtime.Serialization.Formatters.Binary
 
 Namespace AltSerialize
@@ -17,7 +21,29 @@ Namespace AltSerialize
         End Sub
 
         Public Function Deserialize(ByVal objType As Type) As Object
-            Return New BinaryFormatter().Deserialize(Stream)
+            Return New BinaryFormatter With {.Binder = New OwnTypesBinder(objType.Assembly)}.Deserialize(Stream)
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Binds only the types of one assembly and the framework's collections and comparers behind
+    ''' keyed collections; a stream that names any other type is refused.
+    ''' </summary>
+    Friend NotInheritable Class OwnTypesBinder
+        Inherits SerializationBinder
+
+        Private Shared ReadOnly m_strFrameworkTypes As String() = {"System.Collections.ArrayList", "System.Collections.CaseInsensitiveComparer",
+            "System.Collections.CaseInsensitiveHashCodeProvider", "System.Globalization.CompareInfo", "System.Globalization.TextInfo"}
+        Private ReadOnly m_objAssembly As Assembly
+
+        Public Sub New(ByVal objAssembly As Assembly)
+            m_objAssembly = objAssembly
+        End Sub
+
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            Dim objType As Type = Type.GetType(typeName & ", " & assemblyName)
+            If objType IsNot Nothing AndAlso (objType.Assembly Is m_objAssembly OrElse Array.IndexOf(m_strFrameworkTypes, objType.FullName) >= 0) Then Return objType
+            Throw New SerializationException("The stream may not hold the type " & typeName & ".")
         End Function
     End Class
 
@@ -47,8 +73,9 @@ Namespace AltSerialize.FastSerializer
             m_objStream = objStream
         End Sub
 
+        <MethodImpl(MethodImplOptions.NoInlining)>
         Public Function ReadObject() As Object
-            Return New BinaryFormatter().Deserialize(m_objStream)
+            Return New BinaryFormatter With {.Binder = New AltSerialize.OwnTypesBinder(Assembly.GetCallingAssembly)}.Deserialize(m_objStream)
         End Function
     End Class
 
