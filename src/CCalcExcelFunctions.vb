@@ -222,12 +222,17 @@ Public NotInheritable Class CCalcExcelFunctions
     End Function
 
     ''' <summary>
-    ''' Needs at least two params and compares the first value of each of the first two.
+    ''' The largest of every value of every param, so a range contributes all of its cells. With no
+    ''' values the result is 0.
     ''' </summary>
     Public Function Excel_Max(ByVal objParams() As CCalcParam, ByVal objCell As CCell) As Object
-        Dim objFirstParam As CCalcParam = objParams(0)
-        Dim objSecondParam As CCalcParam = objParams(1)
-        Return Math.Max(objFirstParam.Values(0).ValueDouble, objSecondParam.Values(0).ValueDouble)
+        Dim dblMax As Double = Double.NegativeInfinity
+        For Each objParam As CCalcParam In objParams
+            For Each objValue As CValue In objParam.Values
+                dblMax = Math.Max(dblMax, objValue.ValueDouble)
+            Next
+        Next
+        Return If(Double.IsNegativeInfinity(dblMax), 0.0, dblMax)
     End Function
 
     ''' <summary>
@@ -482,7 +487,8 @@ Public NotInheritable Class CCalcExcelFunctions
 
     ''' <summary>
     ''' Result is (1/(1+rate))^periods, with periods rounded to an integer. For example, 2 periods
-    ''' at 0.1 give 1/1.21 ≈ 0.8264. A zero rate or a param count other than two returns 0.
+    ''' at 0.1 give 1/1.21 ≈ 0.8264, and a zero rate gives 1. A rate of -1 or a param count other
+    ''' than two returns 0.
     ''' </summary>
     Public Function Excel_Discount(ByVal objParams() As CCalcParam, ByVal objCell As CCell) As Object
         Dim objParamNumPeriods As CCalcParam
@@ -495,7 +501,7 @@ Public NotInheritable Class CCalcExcelFunctions
             objParamDiscountRate = objParams(1)
             intNumPeriods = ForceInt(objParamNumPeriods.Values(0).ValueDouble)
             dblDiscountRate = objParamDiscountRate.Values(0).ValueDouble
-            If dblDiscountRate <> 0 Then
+            If 1 + dblDiscountRate <> 0 Then
                 dblDiscountFactor = (1 / (1 + dblDiscountRate)) ^ intNumPeriods
             End If
         End If
@@ -578,7 +584,7 @@ Public NotInheritable Class CCalcExcelFunctions
 
     ''' <summary>
     ''' Returns 0 for alpha or beta at or below 0, or for a probability outside [0, 1]. With more
-    ''' than three params, params 3 and 4 are read as the bounds, so five params are then required.
+    ''' than three params, params 3 and 4 are read as the bounds; an upper bound left out is 1.
     ''' </summary>
     Public Function Excel_BetaInv(ByVal objParams() As CCalcParam, ByVal objCell As CCell) As Object
         Dim dblProb As Double
@@ -595,7 +601,7 @@ Public NotInheritable Class CCalcExcelFunctions
             If Not (dblAlpha <= 0 OrElse dblBeta <= 0 OrElse dblProb < 0 OrElse dblProb > 1) Then
                 If objParams.Length > 3 Then
                     dblA = objParams(3).Values(0).ValueDouble
-                    dblB = objParams(4).Values(0).ValueDouble
+                    dblB = If(objParams.Length > 4, objParams(4).Values(0).ValueDouble, 1)
                     dblResult = CalculationEngine.CStats.InvBeta(dblProb, dblAlpha, dblBeta, dblA, dblB)
                 Else
                     dblResult = CalculationEngine.CStats.InvBeta(dblProb, dblAlpha, dblBeta)

@@ -77,8 +77,7 @@ Public Class CStats
 
     ''' <summary>
     ''' Bisection on [0,1] until the bracket is 1e-6 wide, about 20 halvings, capped at 1000. The
-    ''' result is rescaled only when A &gt; 0 and B &gt; A. For example, 0.5 with A = 2 and B = 6
-    ''' gives 4.
+    ''' result is rescaled to [A, B] when B &gt; A. For example, 0.5 with A = 2 and B = 6 gives 4.
     ''' </summary>
     Public Overloads Shared Function InvBeta(ByVal p As Double, ByVal alpha As Double, ByVal beta As Double, ByVal A As Double, ByVal B As Double) As Double
         Dim intRetVal As Double = 0
@@ -98,7 +97,7 @@ Public Class CStats
             If intIterCount > inMaxIter Then Exit While
             intIterCount += 1
         End While
-        If A > 0 AndAlso B > A Then intRetVal = intRetVal * (B - A) + A
+        If B > A Then intRetVal = intRetVal * (B - A) + A
         Return intRetVal
     End Function
 
