@@ -26,6 +26,12 @@ Public Class CCalcThreadController
     Private Shared m_objThreads As Stack(Of Thread) = New Stack(Of Thread)
     Private Shared m_objCleanerThread As Thread
     Private Shared m_objMaintainerThread As Thread
+    ''' <summary>
+    ''' The calculation state saved when the workers are launched; each worker restores it when it
+    ''' ends.
+    ''' </summary>
+    Private Shared m_blnDisableCalculation As Boolean
+    Private Shared m_blnDisableCellChangeEvents As Boolean
 
     Public Shared WorkbookPath As String = ""
 
@@ -33,7 +39,7 @@ Public Class CCalcThreadController
     ''' Returns False for a child that was never queued.
     ''' </summary>
     Public Shared Function IsDone(ByVal objCalcThreadChild As ICalcThreadChild) As Boolean
-        For Each objItem As CCalcThreadControllerItem In m_objThreadQ
+        For Each objItem As CCalcThreadControllerItem In m_objThreadQ.ToArray
             If objItem.CalcThreadChild Is objCalcThreadChild Then
                 Return objItem.CalcThreadChild.IsDone(objItem.Params)
             End If
@@ -46,7 +52,7 @@ Public Class CCalcThreadController
     ''' give 24. Returns 0 for a child that was never queued.
     ''' </summary>
     Public Shared Function CurrentRun(ByVal objCalcThreadChild As ICalcThreadChild) As Integer
-        For Each objItem As CCalcThreadControllerItem In m_objThreadQ
+        For Each objItem As CCalcThreadControllerItem In m_objThreadQ.ToArray
             If objItem.CalcThreadChild Is objCalcThreadChild Then
                 Dim intResult As Integer = 0
                 For Each objParam As CCalcThreadChildParam In objItem.Params
@@ -62,7 +68,7 @@ Public Class CCalcThreadController
     ''' Passes the full clone list so the child can stop every clone, not only one.
     ''' </summary>
     Public Shared Sub Abort(ByVal objCalcThreadChild As ICalcThreadChild)
-        For Each objItem As CCalcThreadControllerItem In m_objThreadQ
+        For Each objItem As CCalcThreadControllerItem In m_objThreadQ.ToArray
             If objItem.CalcThreadChild Is objCalcThreadChild Then
                 objItem.CalcThreadChild.Abort(objItem.Params)
             End If
@@ -70,7 +76,7 @@ Public Class CCalcThreadController
     End Sub
 
     Public Shared Sub Abort()
-        For Each objItem As CCalcThreadControllerItem In m_objThreadQ
+        For Each objItem As CCalcThreadControllerItem In m_objThreadQ.ToArray
             objItem.CalcThreadChild.Abort(objItem.Params)
         Next
     End Sub
@@ -102,6 +108,8 @@ Public Class CCalcThreadController
                 If Not m_blnRunning Then
                     m_blnRunning = True
                     blnLaunch = True
+                    m_blnDisableCalculation = CApplication.DisableCalculation
+                    m_blnDisableCellChangeEvents = CApplication.DisableCellChangeEvents
                 End If
             End SyncLock
 
@@ -166,8 +174,15 @@ Public Class CCalcThreadController
             ' Start quit'n
             SyncLock m_objThreadQ
                 ' Cleared under the same lock Start uses, so the next EnQueue launches a fresh set
-                ' of threads.
+                ' of threads. A job queued while the workers were ending found them running, so a
+                ' fresh set is launched here for its clones.
                 m_blnRunning = False
+                For Each objItem As CCalcThreadControllerItem In m_objThreadQ.ToArray
+                    If objItem.ParamQueue.Count > 0 Then
+                        Start()
+                        Exit For
+                    End If
+                Next
             End SyncLock
         Catch ex As Threading.ThreadAbortException
             CUtils.LogMessage("CCalcThreadController: ThreadCleaner: Aborted normally", MSG_LVL.DIAG)
@@ -184,9 +199,9 @@ Public Class CCalcThreadController
     Private Shared Sub CalcThread(ByVal objParam As Object)
         Dim objWorkbook As IWorkbook = Nothing
 
-        ' Save the current calculation state as we will be messign with things
-        Dim blnDisableCalculation As Boolean = CApplication.DisableCalculation
-        Dim blnDisableCellChangeEvents As Boolean = CApplication.DisableCellChangeEvents
+        ' The state from before the launch, as another worker may already have changed it
+        Dim blnDisableCalculation As Boolean = m_blnDisableCalculation
+        Dim blnDisableCellChangeEvents As Boolean = m_blnDisableCellChangeEvents
 
         Try
             CUtils.LogMessage("CCalcThreadController: CalcThread: Trying to pen workbook: Thread ID: " & Thread.CurrentThread.ManagedThreadId, MSG_LVL.DIAG)
@@ -198,7 +213,7 @@ Public Class CCalcThreadController
             ' Disable triggering any formula that might be recalced
             CApplication.DisableCalculation = True
 
-            For Each objItem As CCalcThreadControllerItem In m_objThreadQ
+            For Each objItem As CCalcThreadControllerItem In m_objThreadQ.ToArray
                 Do
                     Dim objChildParam As CCalcThreadChildParam
                     ' Every worker drains the same queue, so a clone is taken under its lock.
@@ -285,7 +300,7 @@ Public Class CCalcThreadController
         End If
 
         If m_objThreadQ IsNot Nothing Then
-            For Each objItem As CCalcThreadControllerItem In m_objThreadQ
+            For Each objItem As CCalcThreadControllerItem In m_objThreadQ.ToArray
                 objItem.CalcThreadChild.Abort(objItem.Params)
             Next
         End If

@@ -6,7 +6,7 @@ Public Class ThreadTests
     ''' <summary>
     ''' Each iteration writes the next period count into A1 of its param's workbook, calculates, and
     ''' keeps the period count with the discount factor that A3 computes; done once the iterations
-    ''' over every clone reach Target, or once aborted.
+    ''' over every clone reach Target, or once aborted. Once done, it queues Follower from its worker.
     ''' </summary>
     Private Class DiscountChild
         Implements ICalcThreadChild
@@ -15,6 +15,7 @@ Public Class ThreadTests
         Public Iterations As Integer = 0
         Public Stored As New List(Of Double())
         Public AbortedParams As List(Of CCalcThreadChildParam)
+        Public Follower As DiscountChild
 
         Public Function RunInit(ByVal objParam As CCalcThreadChildParam, ByVal objParamList As List(Of CCalcThreadChildParam)) As Integer Implements ICalcThreadChild.RunInit
             Return 0
@@ -37,6 +38,8 @@ Public Class ThreadTests
         Public Function StoreResults(ByVal objParam As CCalcThreadChildParam, ByVal objParamList As List(Of CCalcThreadChildParam)) As Integer Implements ICalcThreadChild.StoreResults
             SyncLock Stored
                 Stored.Add(CType(objParam.Data, Double()))
+                If IsDone(objParamList) AndAlso Follower IsNot Nothing Then CCalcThreadController.EnQueue(Follower, New CCalcThreadChildParam)
+                If IsDone(objParamList) Then Follower = Nothing
             End SyncLock
             Return 0
         End Function
@@ -55,7 +58,8 @@ Public Class ThreadTests
     End Sub
 
     ''' <summary>
-    ''' Waits until the child is done, then until the controller's threads have ended.
+    ''' Waits until the child is done, then until the controller's threads have ended and restored
+    ''' the calculation state.
     ''' </summary>
     Private Shared Sub WaitUntilDone(ByVal objChild As DiscountChild)
         For intWait As Integer = 1 To 300
@@ -63,7 +67,7 @@ Public Class ThreadTests
             Thread.Sleep(100)
         Next
         Thread.Sleep(1000)
-        CApplication.DisableCalculation = False
+        Assert.False(CApplication.DisableCalculation)
     End Sub
 
     <Fact>
@@ -84,6 +88,14 @@ Public Class ThreadTests
         WaitUntilDone(objSecond)
         Assert.True(CCalcThreadController.IsDone(objSecond))
         Assert.Equal(objSecond.Iterations, CCalcThreadController.CurrentRun(objSecond))
+
+        ' A job queued from a worker while the workers run is run too.
+        Dim objFollower As New DiscountChild With {.Target = 4}
+        Dim objThird As New DiscountChild With {.Target = 4, .Follower = objFollower}
+        CCalcThreadController.EnQueue(objThird, New CCalcThreadChildParam)
+        WaitUntilDone(objThird)
+        WaitUntilDone(objFollower)
+        Assert.True(CCalcThreadController.IsDone(objFollower))
     End Sub
 
     <Fact>
