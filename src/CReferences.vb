@@ -226,18 +226,21 @@ Public Class CReferences
                     '+++ Adding the formula in the Workbooks
                     CReferences.AddedCustomFormula(Me.WorkBook)
 
-                    Me.WorkBook.WorkbookSet.Calculation = Calculation.Automatic
-                    CUtils.LogMessage("Recalculation: Save to external")
-                    Me.SaveToExternal()
-                    CUtils.LogMessage("Recalculation: Calculate")
-                    Me.WorkBook.WorkbookSet.Calculate()
-                    CUtils.LogMessage("Recalculation: Load from external")
-                    Me.LoadFromExternal()
-                    Me.WorkBook.WorkbookSet.Calculation = Calculation.Manual
-
-                    CUtils.LogMessage("Recalculation: Cleaning")
-                    Me.WorkBook.Close()
-                    Me.WorkBook = Nothing
+                    Try
+                        Me.WorkBook.WorkbookSet.Calculation = Calculation.Automatic
+                        CUtils.LogMessage("Recalculation: Save to external")
+                        Me.SaveToExternal()
+                        CUtils.LogMessage("Recalculation: Calculate")
+                        Me.WorkBook.WorkbookSet.Calculate()
+                        CUtils.LogMessage("Recalculation: Load from external")
+                        Me.LoadFromExternal()
+                        Me.WorkBook.WorkbookSet.Calculation = Calculation.Manual
+                    Finally
+                        ' Closed even when a step throws, so the next read recalculates again.
+                        CUtils.LogMessage("Recalculation: Cleaning")
+                        Me.WorkBook.Close()
+                        Me.WorkBook = Nothing
+                    End Try
                     Me.IsDirty = False
                 End If
                 Return objCellRef.Value
@@ -250,7 +253,7 @@ Public Class CReferences
             Else
                 Dim objCellRef As CReferenceCell
                 objCellRef = CType(objRef.Cells(intIndex), CReferenceCell)
-                If objCellRef.Value.ToString <> value.ToString Then
+                If CUtils.ForceString(objCellRef.Value) <> CUtils.ForceString(value) Then
                     objCellRef.Value = value
                     If IsDirty = True Then
                         'nothing needed to be done

@@ -27,6 +27,13 @@ Public Class ReferenceTests
         Assert.Equal(20.0, objRefs("Scaled", 0))
         Assert.Null(objRefs.WorkBook)
 
+        ' B1 is empty, so its reference loads Nothing, which can then be set.
+        objRefs.Add(New CReference("Note", "In", "Sheet1", 1, 2, 1, 2))
+        objRefs.loadDefault(objRefs.WorkbookPath)
+        Assert.Null(objRefs("Note", 0))
+        objRefs("Note", 0) = "x"
+        Assert.Equal("x", objRefs("Note", 0))
+
         Dim objBook As IWorkbook = Factory.GetWorkbook(objRefs.WorkbookPath)
         CReferences.AddedCustomFormula(objBook)
         objBook.Worksheets("Sheet1").Cells(0, 0).Value = 5
