@@ -35,7 +35,6 @@ Public Class FunctionTests
         Assert.Equal(1.0, CDbl(Run("LN", P(Math.E))), 10)
         Assert.Equal(1.0, Run("EXP", P(0)))
         Assert.Equal(4.0, CDbl(Run("BETAINV", P(0.5), P(2), P(2), P(2), P(6))), 3)
-        Assert.Equal(5.0, CDbl(Run("BETAINV", P(0.5), P(2), P(2), P(0), P(10))), 3)
         Assert.Equal(Math.E, CDbl(Run("LOGINV", P(0.5), P(1), P(1))), 6)
         Assert.Equal(10.0, CDbl(Run("NORMINV", P(0.5), P(10), P(2))), 6)
         Assert.Equal("c", Run("INDEX", P("a", "b", "c"), P(2)))

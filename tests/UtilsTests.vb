@@ -181,7 +181,7 @@ Public Class UtilsTests
         Assert.Equal(0.5, CStats.InvBeta(0.5, 2, 2), 4)
         Assert.Equal(0.5 ^ 0.5, CStats.InvBeta(0.5, 2, 1), 3)
         Assert.Equal(4.0, CStats.InvBeta(0.5, 2, 2, 2, 6), 4)
-        Assert.Equal(0.5, CStats.InvBeta(0.5, 2, 2, 0, 6), 4)
+        Assert.Equal(3.0, CStats.InvBeta(0.5, 2, 2, 0, 6), 4)
     End Sub
 
 End Class
