@@ -114,14 +114,15 @@ Public Class CUtils
         If TypeOf obj Is Boolean Then
             If CType(obj, Boolean) Then Return 1 Else Return 0
         End If
-        ' Nothing also equals "" in VB, so null input returns DefaultValue too.
-        If CType(obj, String) = "" Then Return DefaultValue
+        ' Nothing also equals "" in VB, so null input returns DefaultValue too, as does a database null.
+        If IsDBNull(obj) OrElse CType(obj, String) = "" Then Return DefaultValue
         If IsNumeric(obj) Then Return CDbl(obj)
         Return DefaultValue
     End Function
 
     Public Shared Function ForceString(ByVal obj As Object, Optional ByVal DefaultValue As String = "") As String
         If TypeOf obj Is String Then Return CType(obj, String)
+        If IsDBNull(obj) Then Return DefaultValue
         Dim str As String = CStr(obj)
         ' CStr(Nothing) gives Nothing, so null input returns DefaultValue.
         If str Is Nothing Then Return DefaultValue
@@ -272,7 +273,8 @@ Public Class CUtils
     Shared Sub New()
         ' Synchronized because any thread can enqueue while the writer thread dequeues.
         m_objQueue = Queue.Synchronized(New Queue)
-        m_objLogThread = New Thread(AddressOf LogMessageWriterThread)
+        ' A background thread, so its endless loop does not keep the host process alive.
+        m_objLogThread = New Thread(AddressOf LogMessageWriterThread) With {.IsBackground = True}
         m_objLogThread.Start(m_objQueue)
     End Sub
 
@@ -334,10 +336,11 @@ Public Class CUtils
                         End While
                         objFile.Close()
                     Catch ex As Exception 'All exceptions must be handled, thread aborts if exceotion is thrown
+                        ' Closed first, so a failing e-mail cannot leave the day's file held open.
+                        If objFile IsNot Nothing Then objFile.Close()
                         SendEmail(LogEmail, LogEmail, Nothing, "URGENT: " & SiteName & " SITE ERROR",
                              "A crtical error has occured while logging an error for the website." & vbNewLine & "Message: LogMessageWriterThread: " & ex.Message & vbNewLine &
                              "Level: " & 2)
-                        objFile.Close()
                     End Try
                 Catch ex As Exception
                 End Try

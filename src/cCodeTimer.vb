@@ -101,7 +101,7 @@ Public Class cCodeTimer
         For Each strID In m_objIDs
             objTimerArray = m_objTimer.Item(strID)
             ' The total doubles as the sort key. IDs with equal totals share one Collection entry
-            ' and their lines are joined.
+            ' and their lines are joined, and the key is sorted once.
             strSortID = objTimerArray.Item(0)
             ' Share of overall time. For example, 500 of 2000 ticks shows 25.00%.
             sngPerc = CLng(objTimerArray.Item(0)) / (lngTickTotal + 0.0R)
@@ -115,7 +115,7 @@ Public Class cCodeTimer
                 objOutCol.Remove(strSortID)
             End If
             objOutCol.Add(strRetVal, strSortID)
-            objOutput.Add(CDbl(strSortID))
+            If Not objOutput.Contains(CDbl(strSortID)) Then objOutput.Add(CDbl(strSortID))
         Next
 
         objOutput.Sort()

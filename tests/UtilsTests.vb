@@ -138,8 +138,10 @@ Public Class UtilsTests
         Assert.Equal(9.0, CUtils.ForceDouble(Nothing, 9))
         Assert.Equal(2.5, CUtils.ForceDouble("2.5", 9))
         Assert.Equal(9.0, CUtils.ForceDouble("x", 9))
+        Assert.Equal(9.0, CUtils.ForceDouble(DBNull.Value, 9))
         Assert.Equal("3", CUtils.ForceString(3))
         Assert.Equal("none", CUtils.ForceString(Nothing, "none"))
+        Assert.Equal("none", CUtils.ForceString(DBNull.Value, "none"))
         Assert.Equal(#1/2/2020#, CUtils.ForceDate("2020-01-02", #1/1/2000#))
         Assert.Equal(#1/1/2000#, CUtils.ForceDate("x", #1/1/2000#))
     End Sub
