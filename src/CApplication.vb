@@ -117,7 +117,7 @@ Public NotInheritable Class CApplication
             Throw ex
         End Try
         m_objTimer.EndTimer("OpenWorkbook")
-        ' The pool registers a path it does not know yet and hands out nothing for it this time.
+        ' The pool hands out nothing when it could not register a path it did not know yet.
         If objBook Is Nothing Then Return Nothing
 
         'Test if we can run all functions in workbook

@@ -89,8 +89,12 @@ Public Class CWorkbookPoolManager
 
         CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbook: Request to open workbook:" & strPath & " , format:" & intFormat, 1)
         Dim fs As New IO.FileStream(strPath, IO.FileMode.Open, IO.FileAccess.Read)
-        Dim objBook As CWorkbook = CWorkbook.FromStream(fs, intFormat)
-        fs.Close()
+        Dim objBook As CWorkbook
+        Try
+            objBook = CWorkbook.FromStream(fs, intFormat)
+        Finally
+            fs.Close()
+        End Try
         ' The path becomes the name, and the pool uses the name as its key when a book is
         ' returned.
         objBook.Name = strPath
@@ -106,14 +110,13 @@ Public Class CWorkbookPoolManager
         Dim intWaitPrimary As Integer = 0
         Dim objPrimaryCol As Collection
 
-        ' A path that is not yet registered is only registered here, and the loop exits with
-        ' Nothing. Callers get a pooled workbook on a later call.
+        ' A path that is not yet registered is registered here, and the loop then waits for the
+        ' background pass to load it. Only a failed registration exits with Nothing.
         Do
             SyncLock m_objPrimaryFilesToLoad
                 If m_objPrimaryFilesToLoad.Contains(strPath) = False Then
                     Try
                         AddPoolableFile(strPath)
-                        Exit Do
                     Catch ex As Exception
                         Exit Do
                     End Try
@@ -177,7 +180,11 @@ Public Class CWorkbookPoolManager
 
             End If
             ' Waits in 400 ms steps for the background pass to load the master copy. After 500
-            ' steps (200 s) it loads the file directly.
+            ' steps (200 s) it loads the file directly. A pass that ended before it loaded this
+            ' path, as one registered after its loading phase, is followed by a fresh one.
+            SyncLock m_objPrimaryFilesToLoad
+                AddPoolableFile(strPath)
+            End SyncLock
             System.Threading.Thread.Sleep(400)
             intWaitPrimary += 1
 

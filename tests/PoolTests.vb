@@ -37,7 +37,9 @@ Public Class PoolTests
     <Fact>
     Public Sub HandsOutIndependentClonesAndTakesThemBackOnClose()
         Dim strPath As String = Save(Calculated(Build()), enVBWorkbookFileFormat.enVBWBFileFormatCustom)
-        Assert.Null(OpenPooled(strPath))
+        Refill(0)
+        ' The first request registers the path and waits for the background pass to load it.
+        Assert.Equal(10.0, Cell(OpenPooled(strPath), "R1C4").Value)
         Refill(1)
 
         Dim objBook As CWorkbook = OpenPooled(strPath)
