@@ -38,8 +38,10 @@ Public Class ThreadTests
         Public Function StoreResults(ByVal objParam As CCalcThreadChildParam, ByVal objParamList As List(Of CCalcThreadChildParam)) As Integer Implements ICalcThreadChild.StoreResults
             SyncLock Stored
                 Stored.Add(CType(objParam.Data, Double()))
-                If IsDone(objParamList) AndAlso Follower IsNot Nothing Then CCalcThreadController.EnQueue(Follower, New CCalcThreadChildParam)
-                If IsDone(objParamList) Then Follower = Nothing
+                If IsDone(objParamList) AndAlso Follower IsNot Nothing Then
+                    CCalcThreadController.EnQueue(Follower, New CCalcThreadChildParam)
+                    Follower = Nothing
+                End If
             End SyncLock
             Return 0
         End Function
