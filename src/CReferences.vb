@@ -354,11 +354,11 @@ Public Class CReferences
     End Property
 
     Public Function GetCellRefs() As CReference()
-        Dim atomA As Object() = BaseGetAllValues()
-        If atomA IsNot Nothing Then
-            Dim retA As CReference() = CType(Array.CreateInstance(GetType(CReference), atomA.Length), CReference())
-            Array.Copy(atomA, retA, atomA.Length)
-            Return retA
+        Dim arrValues As Object() = BaseGetAllValues()
+        If arrValues IsNot Nothing Then
+            Dim arrRefs As CReference() = CType(Array.CreateInstance(GetType(CReference), arrValues.Length), CReference())
+            Array.Copy(arrValues, arrRefs, arrValues.Length)
+            Return arrRefs
         End If
         Return Nothing
     End Function
@@ -613,9 +613,9 @@ Public Class CReferences
         Public Overrides Sub Evaluate(ByVal arguments As CustomFunctions.IArguments, ByVal result As CustomFunctions.IValue)
 
             If arguments.Count = 2 Then
-                Dim args As Double = 1 + CDbl(arguments.GetNumber(1))
-                args = 1 / args
-                result.Number = Math.Pow(args, arguments.GetNumber(0))
+                Dim dblFactor As Double = 1 + CDbl(arguments.GetNumber(1))
+                dblFactor = 1 / dblFactor
+                result.Number = Math.Pow(dblFactor, arguments.GetNumber(0))
 
             Else
                 result.Error = ValueError.Ref

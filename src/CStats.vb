@@ -14,7 +14,7 @@ Public Class CStats
     ''' formulas. p must lie strictly between 0 and 1 for the logs in the tails. p = 0.5 gives 0.
     ''' </summary>
     Public Shared Function InvNorm(ByVal p As Double) As Double
-        Dim intRetVal As Double = 0
+        Dim dblRetVal As Double = 0
 
         Dim a() As Double = {-39.69683028665376, 220.9460984245205, _
                              -275.9285104469687, 138.357751867269, _
@@ -38,23 +38,23 @@ Public Class CStats
         ' Rational approximation for lower region.
         If p < p_low Then
             q = Math.Sqrt(-2 * Math.Log(p))
-            intRetVal = (((((c(0) * q + c(1)) * q + c(2)) * q + c(3)) * q + c(4)) * q + c(5)) / _
+            dblRetVal = (((((c(0) * q + c(1)) * q + c(2)) * q + c(3)) * q + c(4)) * q + c(5)) / _
                        (((((D(0) * q + D(1)) * q + D(2)) * q + D(3)) * q + 1))
             ' Rational approximation for upper region.
         ElseIf p > p_high Then
             ' Mirrors the lower tail using 1 - p and a negated result.
             q = Math.Sqrt(-2 * Math.Log(1 - p))
-            intRetVal = -(((((c(0) * q + c(1)) * q + c(2)) * q + c(3)) * q + c(4)) * q + c(5)) / _
+            dblRetVal = -(((((c(0) * q + c(1)) * q + c(2)) * q + c(3)) * q + c(4)) * q + c(5)) / _
                         (((((D(0) * q + D(1)) * q + D(2)) * q + D(3)) * q + 1))
             ' Rational approximation for central region.
         Else
             q = p - 0.5
             r = q * q
-            intRetVal = (((((a(0) * r + a(1)) * r + a(2)) * r + a(3)) * r + a(4)) * r + a(5)) * q / _
+            dblRetVal = (((((a(0) * r + a(1)) * r + a(2)) * r + a(3)) * r + a(4)) * r + a(5)) * q / _
                        (((((B(0) * r + B(1)) * r + B(2)) * r + B(3)) * r + B(4)) * r + 1)
         End If
 
-        Return intRetVal
+        Return dblRetVal
     End Function
 
     ''' <summary>
@@ -80,25 +80,25 @@ Public Class CStats
     ''' result is rescaled to [A, B] when B &gt; A. For example, 0.5 with A = 2 and B = 6 gives 4.
     ''' </summary>
     Public Overloads Shared Function InvBeta(ByVal p As Double, ByVal alpha As Double, ByVal beta As Double, ByVal A As Double, ByVal B As Double) As Double
-        Dim intRetVal As Double = 0
+        Dim dblRetVal As Double = 0
         Dim dblLoVal As Double = 0
         Dim dblHiVal As Double = 1
         Dim dblPrecision As Double = 0.000001
-        Dim inMaxIter As Integer = 1000
+        Dim intMaxIter As Integer = 1000
         Dim intIterCount As Integer = 0
         While (dblHiVal - dblLoVal) > dblPrecision
-            intRetVal = (dblHiVal + dblLoVal) / 2
+            dblRetVal = (dblHiVal + dblLoVal) / 2
             ' The regularized beta rises with x, so a value above p means the answer lies lower.
-            If RegIncompleteBeta(alpha, beta, intRetVal) > p Then
-                dblHiVal = intRetVal
+            If RegIncompleteBeta(alpha, beta, dblRetVal) > p Then
+                dblHiVal = dblRetVal
             Else
-                dblLoVal = intRetVal
+                dblLoVal = dblRetVal
             End If
-            If intIterCount > inMaxIter Then Exit While
+            If intIterCount > intMaxIter Then Exit While
             intIterCount += 1
         End While
-        If B > A Then intRetVal = intRetVal * (B - A) + A
-        Return intRetVal
+        If B > A Then dblRetVal = dblRetVal * (B - A) + A
+        Return dblRetVal
     End Function
 
     Public Shared Function IrregIncompleteBeta(ByVal alpha As Double, ByVal beta As Double, _

@@ -588,8 +588,8 @@ End Class
             Or intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatASBinaryZipped Then
 
 #Region "Alt serial"
-            Dim objFS As New AltSerialize.AltSerializer With {.Stream = objS}
-            objFS.Serialize(objBook, GetType(CWorkbook))
+            Dim objAS As New AltSerialize.AltSerializer With {.Stream = objS}
+            objAS.Serialize(objBook, GetType(CWorkbook))
 #End Region
         ElseIf intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatFSBinary _
              Or intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatFSBinaryZipped Then
@@ -692,8 +692,8 @@ End Class
             Dim objBinSer As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter With {.Binder = New CWorkbookBinder}
             objWB = CType(objBinSer.Deserialize(objS), CWorkbook)
         ElseIf intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatASBinary Or intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatASBinaryZipped Then
-            Dim objFS As New AltSerialize.AltSerializer With {.Stream = objS}
-            objWB = CType(objFS.Deserialize(GetType(CWorkbook)), CWorkbook)
+            Dim objAS As New AltSerialize.AltSerializer With {.Stream = objS}
+            objWB = CType(objAS.Deserialize(GetType(CWorkbook)), CWorkbook)
         ElseIf intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatFSBinary Or intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatFSBinaryZipped Then
             Dim objRdr As New AltSerialize.FastSerializer.SerializationReader(objS)
             objWB = CType(objRdr.ReadObject(), CWorkbook)
@@ -701,31 +701,31 @@ End Class
             Or intFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatCustomZipped Then
 #Region "   custom, blocks"
             'custom serialisation
-            Dim objSW As New SerializationReader(objS)
+            Dim objSR As New SerializationReader(objS)
             Dim blnLoadCellsOK As Boolean = True
             Dim objSer As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
             objWB = New CWorkbook
             'custom serialize of all the sheets
             'first read all the functions being used
-            Dim intNFunc As Integer = objSW.ReadInt32
+            Dim intNFunc As Integer = objSR.ReadInt32
             Dim intF As Integer = 1
             While intF <= intNFunc
                 'read each function name
-                Dim strFUsed As String = objSW.ReadString
+                Dim strFUsed As String = objSR.ReadString
                 objWB.FunctionsUsed.Add(strFUsed)
                 intF += 1
             End While
 
             'read each sheets' cell blocks back in
-            Dim intNumSheets As Integer = objSW.ReadInt32
+            Dim intNumSheets As Integer = objSR.ReadInt32
             Dim intSheetNumber As Integer = 1
             Dim stkThreads As New Stack(Of Thread)
             While intSheetNumber <= intNumSheets
                 Dim objShT As New CSheet
-                objShT.Name = objSW.ReadString
-                objShT.OriginalName = objSW.ReadString
+                objShT.Name = objSR.ReadString
+                objShT.OriginalName = objSR.ReadString
                 objWB.Sheets.Add(objShT)
-                Dim intNumCells As Integer = objSW.ReadInt32
+                Dim intNumCells As Integer = objSR.ReadInt32
                 Dim intNCells As Integer = 0
                 'create collection, first cell just builds a collection
                 objShT.Cells.Worksheet = objShT
@@ -734,7 +734,7 @@ End Class
                 If intNumCells > 0 Then 'read each block in
                     While blnLoadCellsOK
                         Dim objData() As Byte
-                        objData = objSW.ReadByteArray
+                        objData = objSR.ReadByteArray
                         qCellLoaderParams.Enqueue(objData)
                         intNCells += CWorkbook.BlockCellCount
                         If intNCells >= intNumCells Then Exit While
@@ -751,12 +751,12 @@ End Class
             objWB = CType(InitWorkbook(objWB, True, False, False), CWorkbook)
             Try
                 'insert of calc chain
-                Dim NumFormulas As Int64 = objSW.ReadInt64
+                Dim NumFormulas As Int64 = objSR.ReadInt64
                 Dim intFormulas As Int64 = 1
                 Dim objPrevCell As CCell = objWB.FirstCalcListCell
                 While intFormulas <= NumFormulas
-                    Dim strWKey As String = objSW.ReadString
-                    Dim strCell As String = objSW.ReadString
+                    Dim strWKey As String = objSR.ReadString
+                    Dim strCell As String = objSR.ReadString
                     Dim objNextCell As CCell = objWB.Sheets(strWKey).Cells(strCell)
                     objPrevCell.NextCalcListCell = objNextCell
                     objNextCell.PrevCalcListCell = objPrevCell

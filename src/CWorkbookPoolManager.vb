@@ -108,7 +108,7 @@ Public Class CWorkbookPoolManager
         CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Request to open workbook:" & strPath, 1)
 
         Dim intWaitPrimary As Integer = 0
-        Dim objPrimaryCol As Collection
+        Dim objAvailableCol As Collection
 
         ' A path that is not yet registered is registered here, and the loop then waits for the
         ' background pass to load it. Only a failed registration exits with Nothing.
@@ -132,13 +132,13 @@ Public Class CWorkbookPoolManager
 
                             ' Takes the last clone, so the most recently returned book is reused
                             ' first.
-                            objPrimaryCol = m_objSharedAvailable.Item(strPath)
-                            objBookI = objPrimaryCol.Item(objPrimaryCol.Count)
-                            objPrimaryCol.Remove(objPrimaryCol.Count)
+                            objAvailableCol = m_objSharedAvailable.Item(strPath)
+                            objBookI = objAvailableCol.Item(objAvailableCol.Count)
+                            objAvailableCol.Remove(objAvailableCol.Count)
 
                             ' An emptied entry is removed, so Contains(strPath) means at least one
                             ' clone is ready.
-                            If objPrimaryCol.Count = 0 Then
+                            If objAvailableCol.Count = 0 Then
                                 m_objSharedAvailable.Remove(strPath)
                             End If
 
@@ -147,7 +147,7 @@ Public Class CWorkbookPoolManager
                             AddHandler objBookI.Closing, AddressOf HandleWorkbookClosing
                             CountUsed(strPath, 1)
 
-                            CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Book opened id=" & CStr(objBookI.ID) & " count= " & CStr(objPrimaryCol.Count) & " wait iteration: " & CStr(intWaitSharedAvailable), 1)
+                            CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Book opened id=" & CStr(objBookI.ID) & " count= " & CStr(objAvailableCol.Count) & " wait iteration: " & CStr(intWaitSharedAvailable), 1)
                             Exit Do
 
                         End If
@@ -237,22 +237,22 @@ Public Class CWorkbookPoolManager
         Try
             SyncLock m_objSharedAvailable
 
-                Dim m_objCol As Collection
+                Dim objAvailableCol As Collection
 
                 If m_objSharedAvailable.Contains(objBook.Name) Then
-                    m_objCol = m_objSharedAvailable.Item(objBook.Name)
+                    objAvailableCol = m_objSharedAvailable.Item(objBook.Name)
                 Else
-                    m_objCol = New Collection()
-                    m_objSharedAvailable.Add(m_objCol, objBook.Name)
+                    objAvailableCol = New Collection()
+                    m_objSharedAvailable.Add(objAvailableCol, objBook.Name)
                 End If
 
                 RemoveHandler objBook.Closing, AddressOf HandleWorkbookClosing
 
                 ' The key check stops a book from being added twice. ID 0 books are dropped here.
-                If m_objCol.Contains("B" & objBook.ID) = False And objBook.ID > 0 Then
-                    m_objCol.Add(objBook, "B" & objBook.ID)
+                If objAvailableCol.Contains("B" & objBook.ID) = False And objBook.ID > 0 Then
+                    objAvailableCol.Add(objBook, "B" & objBook.ID)
                     CountUsed(objBook.Name, -1)
-                    CUtils.LogMessage("CWorkbookPoolManager: HandleWorkbookClosing: Book added back id=" & CStr(objBook.ID) & " count= " & CStr(m_objCol.Count), 1)
+                    CUtils.LogMessage("CWorkbookPoolManager: HandleWorkbookClosing: Book added back id=" & CStr(objBook.ID) & " count= " & CStr(objAvailableCol.Count), 1)
                 End If
             End SyncLock
         Catch ex As Exception
@@ -288,10 +288,10 @@ Public Class CWorkbookPoolManager
             End If    'objprimaryfilestoload count
             If m_objPrimary.Count > 0 Then
 
-                For iiii As Long = 1 To m_objPrimary.Count
-                    Dim objW As CWorkbook = m_objPrimary.Item(iiii)
+                For intPrimary As Long = 1 To m_objPrimary.Count
+                    Dim objW As CWorkbook = m_objPrimary.Item(intPrimary)
 
-                    For iiB As Int32 = 1 To MaxCacheCount
+                    For intClone As Int32 = 1 To MaxCacheCount
 
                         Dim intNumberInUse As Integer = 0
                         Dim intNumberAvailable As Integer = 0
@@ -315,20 +315,20 @@ Public Class CWorkbookPoolManager
                             If intNumberAvailable < MaxCacheCount Then
 
                                 CUtils.LogMessage("CWorkbookPoolManager: BackgroundProcess: Adding a new pooled workbook. Curcount=" & CStr(intNumberAvailable) & ", max=" & CStr(MaxCacheCount), 0)
-                                Dim b As CWorkbook = objW.Clone
-                                b.ID = GetNextID
+                                Dim objClone As CWorkbook = objW.Clone
+                                objClone.ID = GetNextID
 
-                                If m_objSharedAvailable.Contains(b.Name) = False Then
-                                    m_objSharedAvailable.Add(New Collection, b.Name)
+                                If m_objSharedAvailable.Contains(objClone.Name) = False Then
+                                    m_objSharedAvailable.Add(New Collection, objClone.Name)
                                 End If
 
-                                objAvailableCol = m_objSharedAvailable.Item(b.Name)
+                                objAvailableCol = m_objSharedAvailable.Item(objClone.Name)
 
-                                If objAvailableCol.Contains("B" & b.ID) = False Then
-                                    objAvailableCol.Add(b, "B" & b.ID)
+                                If objAvailableCol.Contains("B" & objClone.ID) = False Then
+                                    objAvailableCol.Add(objClone, "B" & objClone.ID)
                                 End If
 
-                                CUtils.LogMessage("CWorkbookPoolManager: BackgroundProcess: Book pooled id=" & CStr(b.ID) & " count= " & CStr(objAvailableCol.Count), 1)
+                                CUtils.LogMessage("CWorkbookPoolManager: BackgroundProcess: Book pooled id=" & CStr(objClone.ID) & " count= " & CStr(objAvailableCol.Count), 1)
 
                             End If
                         End SyncLock

@@ -94,7 +94,7 @@ Public Class cCodeTimer
         Dim objOutput As New ArrayList
         Dim objOutCol As New Collection
         Dim lngTickTotal As Long
-        Dim sngPerc As Double
+        Dim dblPerc As Double
         Dim strSortID As String
 
         lngTickTotal = m_objMainSW.ElapsedTicks
@@ -104,12 +104,12 @@ Public Class cCodeTimer
             ' and their lines are joined, and the key is sorted once.
             strSortID = objTimerArray.Item(0)
             ' Share of overall time. For example, 500 of 2000 ticks shows 25.00%.
-            sngPerc = CLng(objTimerArray.Item(0)) / (lngTickTotal + 0.0R)
+            dblPerc = CLng(objTimerArray.Item(0)) / (lngTickTotal + 0.0R)
             strRetVal = objTimerArray.Item(3) & _
                 " : " & Format(CLng(objTimerArray.Item(0)), "###,#0.0") & _
                 " : " & Format(CLng(objTimerArray.Item(0)) / CLng(objTimerArray.Item(1)), "###,#0.00") & _
                 " : " & CLng(objTimerArray.Item(1)) & _
-                " : " & Format(sngPerc, "0.00%") & vbCrLf
+                " : " & Format(dblPerc, "0.00%") & vbCrLf
             If objOutCol.Contains(strSortID) Then
                 strRetVal = objOutCol.Item(strSortID) & strRetVal
                 objOutCol.Remove(strSortID)
