@@ -355,12 +355,10 @@ Public NotInheritable Class CCalcExcelFunctions
     Public Function Excel_Sum(ByVal objParams() As CCalcParam, ByVal objCell As CCell) As Object
         Dim ThisParam As CCalcParam
         Dim dblSum As Double = 0
-        Dim ThisValue As Double
 
         For Each ThisParam In objParams
             For Each objValue As CValue In ThisParam.Values
-                ThisValue = objValue.ValueDouble
-                dblSum += ThisValue
+                dblSum += objValue.ValueDouble
             Next
 
         Next
@@ -376,14 +374,12 @@ Public NotInheritable Class CCalcExcelFunctions
     Public Function Excel_Average(ByVal objParams() As CCalcParam, ByVal objCell As CCell) As Object
         Dim ThisParam As CCalcParam
         Dim dblSum As Double = 0
-        Dim ThisValue As Double
         Dim dblAvg As Double = 0
         Dim intValueCount As Integer = 0
 
         For Each ThisParam In objParams
             For Each objValue As CValue In ThisParam.Values
-                ThisValue = objValue.ValueDouble
-                dblSum += ThisValue
+                dblSum += objValue.ValueDouble
                 intValueCount += 1
             Next
 

@@ -206,7 +206,7 @@ Public Class CReferences
             Dim objCellRef As CReferenceCell = Nothing
 
             If objRef.RefType <> enReferenceType.refVariable Then
-                objCellRef = CType(objRef.Cells(intIndex), CReferenceCell)
+                objCellRef = objRef.Cells(intIndex)
             End If
 
             If objRef.RefType = enReferenceType.refVariable Then
@@ -252,7 +252,7 @@ Public Class CReferences
                 objRef.Value = value
             Else
                 Dim objCellRef As CReferenceCell
-                objCellRef = CType(objRef.Cells(intIndex), CReferenceCell)
+                objCellRef = objRef.Cells(intIndex)
                 If CUtils.ForceString(objCellRef.Value) <> CUtils.ForceString(value) Then
                     objCellRef.Value = value
                     If IsDirty = True Then
@@ -613,7 +613,7 @@ Public Class CReferences
         Public Overrides Sub Evaluate(ByVal arguments As CustomFunctions.IArguments, ByVal result As CustomFunctions.IValue)
 
             If arguments.Count = 2 Then
-                Dim dblFactor As Double = 1 + CDbl(arguments.GetNumber(1))
+                Dim dblFactor As Double = 1 + arguments.GetNumber(1)
                 dblFactor = 1 / dblFactor
                 result.Number = Math.Pow(dblFactor, arguments.GetNumber(0))
 

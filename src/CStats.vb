@@ -133,9 +133,7 @@ Public Class CStats
     Public Shared Function SimpsonsRule(ByVal a As Double, ByVal b As Double, ByVal n As Integer, _
                                         ByVal equation As EquationHnd, _
                                         ByVal otherParam As List(Of Double)) As Double
-        Dim dblTmpA As Double = a
-        Dim dblTmpB As Double = b
-        Dim dblIntrim As Double = dblTmpA
+        Dim dblIntrim As Double = a
         Dim h As Double = (b - a) / n
         Dim dblTmpA1 As Double
         Dim dblTmpA2 As Double
@@ -145,15 +143,15 @@ Public Class CStats
         ' Each call gets a fresh copy of the parameters with x appended last, so otherParam itself
         ' is left unchanged.
         lstTmp = otherParam.GetRange(0, otherParam.Count)
-        lstTmp.Add(dblTmpA)
+        lstTmp.Add(a)
         dblTmpA1 = equation(lstTmp)
         lstTmp = otherParam.GetRange(0, otherParam.Count)
-        lstTmp.Add(dblTmpB)
+        lstTmp.Add(b)
         dblTmpA2 = equation(lstTmp)
         dblTotal = h / 3 * (dblTmpA1 + dblTmpA2)
 
         For I As Integer = 1 To n - 1
-            dblIntrim = dblTmpA + h * I
+            dblIntrim = a + h * I
             lstTmp = otherParam.GetRange(0, otherParam.Count)
             lstTmp.Add(dblIntrim)
             dblTmpA1 = equation(lstTmp)

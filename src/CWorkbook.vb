@@ -485,7 +485,7 @@ End Class
         CUtils.LogMessage("Init WB", 0)
 
         'now do init sheets stuff
-        objWB = CType(InitWorkbook(objWB, True, False, False), CWorkbook)
+        objWB = InitWorkbook(objWB, True, False, False)
         CUtils.LogMessage("Build calc tree  WB", 0)
         'rebuild the calc tree (internals)
 
@@ -748,7 +748,7 @@ End Class
                 intSheetNumber += 1
             End While
             CUtils.WaitForThreadsToFinish(stkThreads)
-            objWB = CType(InitWorkbook(objWB, True, False, False), CWorkbook)
+            objWB = InitWorkbook(objWB, True, False, False)
             Try
                 'insert of calc chain
                 Dim NumFormulas As Int64 = objSR.ReadInt64
@@ -774,7 +774,7 @@ End Class
             objWB = New CWorkbook
             objWB.Sheets = CType(objDS.Deserialize(objRd), CSheets)
         End If
-        objWB = CType(InitWorkbook(objWB, True, False, False), CWorkbook)
+        objWB = InitWorkbook(objWB, True, False, False)
         Time("FromStream", False)
         Return objWB
     End Function
