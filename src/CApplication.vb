@@ -111,9 +111,9 @@ Public NotInheritable Class CApplication
                 objBook = CWorkbookPoolManager.OpenWorkbook(strPath, intFormat)
             End If
         Catch ex As Exception
-            ' Level 2 also e-mails IT when debug logging is on; the exception still reaches the
+            ' MSG_LVL.ERR also e-mails IT when debug logging is on; the exception still reaches the
             ' caller.
-            CUtils.LogMessage("CApplication: OpenWorkbook: Error: " & ex.Message, 2)
+            CUtils.LogMessage("CApplication: OpenWorkbook: Error: " & ex.Message, MSG_LVL.ERR)
             Throw ex
         End Try
         m_objTimer.EndTimer("OpenWorkbook")

@@ -87,7 +87,7 @@ Public Class CWorkbookPoolManager
 
     Public Shared Function OpenWorkbook(ByVal strPath As String, Optional ByVal intFormat As enVBWorkbookFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatXML) As CWorkbook
 
-        CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbook: Request to open workbook:" & strPath & " , format:" & intFormat, 1)
+        CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbook: Request to open workbook:" & strPath & " , format:" & intFormat, MSG_LVL.DIAG)
         Dim fs As New IO.FileStream(strPath, IO.FileMode.Open, IO.FileAccess.Read)
         Dim objBook As CWorkbook
         Try
@@ -105,7 +105,7 @@ Public Class CWorkbookPoolManager
     Public Shared Function OpenWorkbookPooled(ByVal strPath As String, Optional ByVal intFormat As enVBWorkbookFileFormat = enVBWorkbookFileFormat.enVBWBFileFormatXML) As CWorkbook
         Dim objBookI As CWorkbook = Nothing
 
-        CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Request to open workbook:" & strPath, 1)
+        CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Request to open workbook:" & strPath, MSG_LVL.DIAG)
 
         Dim intWaitPrimary As Integer = 0
         Dim objAvailableCol As Collection
@@ -147,7 +147,7 @@ Public Class CWorkbookPoolManager
                             AddHandler objBookI.Closing, AddressOf HandleWorkbookClosing
                             CountUsed(strPath, 1)
 
-                            CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Book opened id=" & CStr(objBookI.ID) & " count= " & CStr(objAvailableCol.Count) & " wait iteration: " & CStr(intWaitSharedAvailable), 1)
+                            CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Book opened id=" & CStr(objBookI.ID) & " count= " & CStr(objAvailableCol.Count) & " wait iteration: " & CStr(intWaitSharedAvailable), MSG_LVL.DIAG)
                             Exit Do
 
                         End If
@@ -165,13 +165,13 @@ Public Class CWorkbookPoolManager
                         Exit Do
 
                     ElseIf intWaitSharedAvailable = 50 Then
-                        CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Waiting for avaialble pooled workbook for too long. time=: " & intWaitSharedAvailable * 0.2 & ". This probably means too many accesses to model section or failure in the pooling mechnaism.", 2)
+                        CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Waiting for avaialble pooled workbook for too long. time=: " & intWaitSharedAvailable * 0.2 & ". This probably means too many accesses to model section or failure in the pooling mechnaism.", MSG_LVL.ERR)
 
                     ElseIf intWaitSharedAvailable = 20 Then
-                        CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Waiting for avaialble pooled workbook for long. time=: " & intWaitSharedAvailable * 0.2 & ". Will wait bit longer.", 1)
+                        CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Waiting for avaialble pooled workbook for long. time=: " & intWaitSharedAvailable * 0.2 & ". Will wait bit longer.", MSG_LVL.DIAG)
 
                     ElseIf intWaitSharedAvailable = 5 Then
-                        CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Waiting for avaialble pooled workbook for some time. time=: " & intWaitSharedAvailable * 0.2 & ". Will wait bit longer.", 1)
+                        CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Waiting for avaialble pooled workbook for some time. time=: " & intWaitSharedAvailable * 0.2 & ". Will wait bit longer.", MSG_LVL.DIAG)
 
                     End If
                 Loop
@@ -195,14 +195,14 @@ Public Class CWorkbookPoolManager
                 Exit Do
 
             ElseIf intWaitPrimary = 20 Then
-                CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Waiting for primary pooled workbook for too long. time=: " & intWaitPrimary * 0.2 & ".  This is likely caused by too many accesses after a restart to the application.", 2)
+                CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Waiting for primary pooled workbook for too long. time=: " & intWaitPrimary * 0.2 & ".  This is likely caused by too many accesses after a restart to the application.", MSG_LVL.ERR)
 
             ElseIf intWaitPrimary = 10 Then
-                CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Waiting for primary pooled workbook for long. time=: " & intWaitPrimary * 0.2 & ". Will wait bit longer.", 1)
+                CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Waiting for primary pooled workbook for long. time=: " & intWaitPrimary * 0.2 & ". Will wait bit longer.", MSG_LVL.DIAG)
 
 
             ElseIf intWaitPrimary = 5 Then
-                CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Waiting for primary pooled workbook for some time. time=: " & intWaitPrimary * 0.2 & ". Will wait bit longer.", 1)
+                CUtils.LogMessage("CWorkbookPoolManager: OpenWorkbookPooled: Waiting for primary pooled workbook for some time. time=: " & intWaitPrimary * 0.2 & ". Will wait bit longer.", MSG_LVL.DIAG)
 
             End If
 
@@ -252,11 +252,11 @@ Public Class CWorkbookPoolManager
                 If objAvailableCol.Contains("B" & objBook.ID) = False And objBook.ID > 0 Then
                     objAvailableCol.Add(objBook, "B" & objBook.ID)
                     CountUsed(objBook.Name, -1)
-                    CUtils.LogMessage("CWorkbookPoolManager: HandleWorkbookClosing: Book added back id=" & CStr(objBook.ID) & " count= " & CStr(objAvailableCol.Count), 1)
+                    CUtils.LogMessage("CWorkbookPoolManager: HandleWorkbookClosing: Book added back id=" & CStr(objBook.ID) & " count= " & CStr(objAvailableCol.Count), MSG_LVL.DIAG)
                 End If
             End SyncLock
         Catch ex As Exception
-            CUtils.LogMessage("CWorkbookPoolManager: HandleWorkbookClosing: Error: " & ex.Message, 2)
+            CUtils.LogMessage("CWorkbookPoolManager: HandleWorkbookClosing: Error: " & ex.Message, MSG_LVL.ERR)
         End Try
     End Sub
 
@@ -328,7 +328,7 @@ Public Class CWorkbookPoolManager
                                     objAvailableCol.Add(objClone, "B" & objClone.ID)
                                 End If
 
-                                CUtils.LogMessage("CWorkbookPoolManager: BackgroundProcess: Book pooled id=" & CStr(objClone.ID) & " count= " & CStr(objAvailableCol.Count), 1)
+                                CUtils.LogMessage("CWorkbookPoolManager: BackgroundProcess: Book pooled id=" & CStr(objClone.ID) & " count= " & CStr(objAvailableCol.Count), MSG_LVL.DIAG)
 
                             End If
                         End SyncLock
@@ -337,7 +337,7 @@ Public Class CWorkbookPoolManager
             End If
         Catch ex As Threading.ThreadAbortException
         Catch ex As Exception
-            CUtils.LogMessage("CWorkbookPoolManager: BackgroundProcess: Error occured in background workbook pooling class: Error: " & ex.Message & vbNewLine & vbNewLine & ex.ToString, 2)
+            CUtils.LogMessage("CWorkbookPoolManager: BackgroundProcess: Error occured in background workbook pooling class: Error: " & ex.Message & vbNewLine & vbNewLine & ex.ToString, MSG_LVL.ERR)
         End Try
 
 
