@@ -788,9 +788,8 @@ End Class
             Dim ms As New MemoryStream
             ms.Write(objData, 0, UBound(objData) + 1)
             ms.Position = 0
-            Dim objP As Object = objBinSer.Deserialize(ms)
-            Dim objdata2() As CCell = CType(objP, CCell())
-            objSheet.Cells.Add(objdata2)
+            Dim objBlockCells() As CCell = CType(objBinSer.Deserialize(ms), CCell())
+            objSheet.Cells.Add(objBlockCells)
         Loop
     End Sub
 
